@@ -1,0 +1,9 @@
+Imports GTA
+Imports System.Windows.Forms
+
+Partial Public Class WatchDogsMod
+
+    Partial Private Class TPostHackFX
+    End Class
+
+End Class
