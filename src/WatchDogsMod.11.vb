@@ -465,6 +465,7 @@ Partial Public Class WatchDogsMod
                     witnessGE(e.Graphics)
                     hackLinkGE(e.Graphics)
                     itensGE(e.Graphics)
+                    enemyGE(e.Graphics)
                 End If
 
                 If Not bShowWeaponWheel AndAlso Not bDrawCameraCrosshair Then

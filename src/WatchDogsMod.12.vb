@@ -16,7 +16,6 @@ Partial Public Class WatchDogsMod
 
     Partial Private Class TItem
 
-        Public veh As GTA.Vehicle
         Public pos2D As Vector2
         Public pos2DBase As Vector2
         Public aBlip As Blip

@@ -387,6 +387,10 @@ Partial Public Class WatchDogsMod
                 For i As Short = crazyDriversList.Count - 1 To 0 Step -1
                     crazyDriversList.Item(i).tick()
                 Next
+                ' Enemy markers follow their peds on screen, so they are placed every frame.
+                For i As Short = enemyList.Count - 1 To 0 Step -1
+                    enemyList.Item(i).tick()
+                Next
                 findTargetTick()
                 cameraHackTick()
                 hackTick()
