@@ -8,6 +8,12 @@ Public Module Harness
     Public DataDir As String
 
     Public Function Start(ParamArray world() As String) As Script
+        Return StartEdited(Sub(d)
+                           End Sub, world)
+    End Function
+
+    ' Start with an edit of the fresh data folder (given the mod's folder) before the constructor.
+    Public Function StartEdited(edit As Action(Of String), ParamArray world() As String) As Script
         DataDir = Path.Combine(Path.GetTempPath(), "wdm-" & Guid.NewGuid().ToString("N"))
         Dim source = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "scripts")
         For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
@@ -15,11 +21,32 @@ Public Module Harness
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             File.Copy(f, target)
         Next
+        edit(ModDir())
         Environment.CurrentDirectory = DataDir
+        Return Restart(world)
+    End Function
+
+    ' A new world and a new start over the same data folder.
+    Public Function Restart(ParamArray world() As String) As Script
         Host.Reset()
         Exec(world)
         Return Host.StartScript(GetType(WatchDogsMod))
     End Function
+
+    Public Function ModDir() As String
+        Return Path.Combine(DataDir, "scripts", "Watch Dogs mod")
+    End Function
+
+    ' Replaces settings.ini lines "key=value" by key.
+    Public Sub EditSettings(modFolder As String, ParamArray lines() As String)
+        Dim ini = Path.Combine(modFolder, "settings.ini")
+        File.WriteAllLines(ini, File.ReadAllLines(ini).Select(
+            Function(l) If(lines.FirstOrDefault(Function(n) n.Split("="c)(0) = l.Split("="c)(0)), l)))
+    End Sub
+
+    Public Sub NoErrors()
+        Xunit.Assert.Empty(Printed("error:"))
+    End Sub
 
     Public Sub Exec(ParamArray lines() As String)
         For Each l In lines
@@ -38,7 +65,7 @@ Public Module Harness
     End Function
 
     Public Function Setting(key As String) As String
-        Dim line = File.ReadAllLines(Path.Combine(DataDir, "scripts", "Watch Dogs mod", "settings.ini")).
+        Dim line = File.ReadAllLines(Path.Combine(ModDir(), "settings.ini")).
             FirstOrDefault(Function(l) l.StartsWith(key & "="))
         Return line?.Substring(key.Length + 1)
     End Function

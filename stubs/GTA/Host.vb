@@ -46,6 +46,10 @@ Namespace GTA
         End Sub
 
         Public Shared Sub Reset()
+            ' A new world: the old one's entities are gone for scripts still holding them.
+            For Each e In Entities
+                e.Deleted = True
+            Next
             For Each l In New Collections.IList() {Entities, Blips, Cameras, Scripts, Output, NativeLog, ScriptsRunning}
                 l.Clear()
             Next
