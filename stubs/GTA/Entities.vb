@@ -569,7 +569,11 @@ Namespace GTA
             Return p
         End Function
 
+        ' The move group's "idle" plays underneath whenever the ped stands still on foot.
         Friend Function Matches(setName As String, animName As String) As Boolean
+            If String.Equals(animName, "idle", StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(setName, If(ped.AnimGroup, "move_player"), StringComparison.OrdinalIgnoreCase) Then
+                Return ped.CurrentVehicle Is Nothing AndAlso ped.Velocity.Length() < 0.5F
+            End If
             Return Phase() >= 0 AndAlso String.Equals(setName, Me.SetName, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(animName, Name, StringComparison.OrdinalIgnoreCase)
         End Function
 
