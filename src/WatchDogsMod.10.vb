@@ -38,6 +38,7 @@ Partial Public Class WatchDogsMod
                 fakeKeyDown(hkUseRCCarCam)
             End If
 
+            If RCCamMode > 0 AndAlso Not Exists(camAux) Then camAux = New Camera()
             If RCCamMode > 0 AndAlso Exists(camAux) Then '0=from attached cam 1=driver pov 2=attached flying cam 3=fixed cam
 
                 ' The attach runs once per startup flag, and bDeactivateRCCam records that a

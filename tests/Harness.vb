@@ -27,7 +27,10 @@ Public Module Harness
     End Function
 
     ' A new world and a new start over the same data folder.
+    ' The mod keeps lists in Shared fields, which the game renews by loading the script afresh;
+    ' here the type's initializer renews them.
     Public Function Restart(ParamArray world() As String) As Script
+        GetType(WatchDogsMod).TypeInitializer.Invoke(Nothing, Nothing)
         Host.Reset()
         Exec(world)
         Return Host.StartScript(GetType(WatchDogsMod))
@@ -43,6 +46,10 @@ Public Module Harness
         File.WriteAllLines(ini, File.ReadAllLines(ini).Select(
             Function(l) If(lines.FirstOrDefault(Function(n) n.Split("="c)(0) = l.Split("="c)(0)), l)))
     End Sub
+
+    Public Function Ent(n As Integer) As HandleObject
+        Return Host.Entities(n)
+    End Function
 
     Public Sub NoErrors()
         Xunit.Assert.Empty(Printed("error:"))

@@ -11,10 +11,6 @@ Public Class PlayerTests
         Return StartEdited(Sub(d) EditSettings(d, settings), world)
     End Function
 
-    Private Function Ent(n As Integer) As HandleObject
-        Return Host.Entities(n)
-    End Function
-
     Private Function Plays(n As Integer, aSet As AnimationSet, anim As String) As Boolean
         Return DirectCast(Ent(n), Ped).Animation.isPlaying(aSet, anim)
     End Function

@@ -214,8 +214,10 @@ Namespace GTA
             MyBase.New("vehicle", model, position, heading, 1000)
         End Sub
 
+        ' A train's speed is signed: negative while it runs backwards along its track.
         Public Property Speed As Single
             Get
+                If Model.isTrain Then Return Velocity.X * Direction.X + Velocity.Y * Direction.Y + Velocity.Z * Direction.Z
                 Return Velocity.Length()
             End Get
             Set(value As Single)
@@ -256,16 +258,21 @@ Namespace GTA
             MyBase.New("object", model, position, heading, 1000)
         End Sub
 
+        Friend Sub New(kind As String, model As Model, position As Vector3)
+            MyBase.New(kind, model, position, 0, 1000)
+        End Sub
+
         Public Sub AttachToPed(p As Ped, b As Bone, offset As Vector3, rotation As Vector3)
             AttachTo(p, p.GetBonePosition(b) - p.Position + offset)
         End Sub
     End Class
 
+    ' A pickup lies in the world as an object (money as a cash pile).
     Public Class Pickup
-        Inherits HandleObject
+        Inherits [Object]
 
         Friend Sub New(model As Model, position As Vector3)
-            MyBase.New("pickup", model, position, 0, 1000)
+            MyBase.New("pickup", model, position)
         End Sub
 
         Public Shared Function CreateWeaponPickup(pos As Vector3, w As Weapon, ammo As Integer) As Pickup
@@ -273,7 +280,7 @@ Namespace GTA
         End Function
 
         Public Shared Function CreateMoneyPickup(pos As Vector3, amount As Integer) As Pickup
-            Return New Pickup(New Model("pickup_money"), pos)
+            Return New Pickup(New Model("cj_cash_pile_1"), pos)
         End Function
     End Class
 
@@ -434,8 +441,10 @@ Namespace GTA
             Current = ""
         End Sub
 
+        ' Also pulls the ped out of its vehicle at once.
         Public Sub ClearAllImmediately()
             Current = ""
+            ped.LeaveVehicle()
             ped.Animation.Clear()
         End Sub
 
