@@ -129,8 +129,8 @@ Partial Public Class WatchDogsMod
                     o.NoLongerNeeded()
                 End If
 
-                ' The machine stops after the tick where the count passes sodasToRelease.
-                If sodasReleased > sodasToRelease Then
+                ' The machine stops once sodasToRelease cans are out.
+                If sodasReleased >= sodasToRelease Then
                     popMachineActive = Nothing
                 End If
             End If

@@ -73,7 +73,9 @@ Public Class CoreTests
     <Fact> Public Sub PadHacksCancelsAndPicksMenuItems()
         Start("player 0 0 0 0", "object bm_securitycam_01a 0 6 2 180")
         Dim cam = Host.Entities.Single(Function(e) e.Model.Name = "bm_securitycam_01a")
-        Exec("run 1000", "hold pad:14 1000", "run 100")
+        Exec("run 1000")
+        HoldUntil("pad:14", Function() Not cam.Visible)
+        Exec("run 100")
         Assert.False(cam.Visible) ' X hacked it: the view is through the camera
         Exec("hold pad:13 100", "run 50")
         Assert.True(cam.Visible) ' Back returned

@@ -47,6 +47,15 @@ Public Module Harness
             Function(l) If(lines.FirstOrDefault(Function(n) n.Split("="c)(0) = l.Split("="c)(0)), l)))
     End Sub
 
+    ' Holds a key (named as the scenario's hold names it) in 100 ms steps until done, at most 1.2 s:
+    ' a hack that keeps its target fires again while the key stays down.
+    Public Sub HoldUntil(key As String, done As Func(Of Boolean))
+        For i = 1 To 12
+            Exec("hold " & key & " 100")
+            If done() Then Exit For
+        Next
+    End Sub
+
     Public Function Ent(n As Integer) As HandleObject
         Return Host.Entities(n)
     End Function

@@ -86,6 +86,7 @@ Namespace GTA
         End Sub
 
         Public Sub Detach()
+            pos = Position
             AttachedTo = Nothing
         End Sub
 

@@ -115,12 +115,15 @@ Namespace GTA
 
         ' One frame: ticks that are due, then the per-frame drawing onto a fresh bitmap.
         Public Shared Sub RunFrame()
-            MouseMove = pendingMouse : pendingMouse = Point.Empty
+            ' A mouse move waits for a frame in which every script ticks.
+            MouseMove = pendingMouse
             GameTimer = CInt(Now.Subtract(started).TotalMilliseconds)
             Pump()
+            Dim skipped = False
             For Each s In Live()
-                If Now.Subtract(s.LastTick).TotalMilliseconds >= s.Interval Then Guard(s, AddressOf s.DoTick)
+                If Now.Subtract(s.LastTick).TotalMilliseconds >= s.Interval Then Guard(s, AddressOf s.DoTick) Else skipped = True
             Next
+            If Not skipped Then pendingMouse = Point.Empty
             Using gr = Drawing.Graphics.FromImage(Frame)
                 gr.Clear(Color.DimGray)
             End Using
