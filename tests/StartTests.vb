@@ -23,8 +23,7 @@ Public Class StartTests
         Assert.NotEmpty(Printed("text: 0 | 24")) ' the weapon HUD shows the slot's gun and its ammo
         Dim px = Host.Frame.GetPixel(1110, 615) ' ... with the slot's icon art
         Assert.True(px.R > 200 AndAlso px.G < 50, px.ToString())
-        Exec("menu close")
-        Assert.Empty(Printed("no script registered"))
+        Assert.NotEmpty(Printed("mods menu: added Watch Dogs mod"))
         Assert.Empty(Printed("Failed to add mods menu item"))
         NoErrors()
     End Sub

@@ -120,6 +120,7 @@ Namespace GTA
 
         Friend Overrides Sub Receive(sender As Script, command As String, p As ObjectCollection)
             If command = "add" Then
+                Host.Out("mods menu: added " & CStr(p(1)))
                 Registered = sender
                 SendScriptCommand(sender.GUID.ToString(), "added")
             End If
