@@ -176,7 +176,7 @@ Namespace GTA
             Next
         End Sub
 
-        ' One scenario line (see issue 2 for the grammar).
+        ' One scenario line (the README lists the grammar).
         Public Shared Sub Exec(line As String)
             Dim w = line.Trim().Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
             If w.Length = 0 OrElse w(0).StartsWith("#") Then Return

@@ -1,5 +1,5 @@
 ' Stand-in for the game: loads WatchDogsMod as the game does and drives it with a scenario
-' (issue 2's grammar) read from the file named as the argument, or from standard input.
+' (the README's grammar) read from the file named as the argument, or from standard input.
 Imports System.Globalization
 Imports System.IO
 Imports System.Linq
