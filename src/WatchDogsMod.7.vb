@@ -489,7 +489,7 @@ Partial Public Class WatchDogsMod
                             Dim backDirection As Vector3 = Player.Character.Position - trainBelowPlayer.Position
                             backDirection.X = 0
                             backDirection.Y = Player.Character.Position.DistanceTo2D(trainBelowPlayer.Position)
-                            If Player.Character.Position.DistanceTo2D(trainBelowPlayer.Position) < Player.Character.Position.DistanceTo2D(trainBelowPlayer.GetOffsetPosition(Vector3.RelativeFront)) Then
+                            If Player.Character.Position.DistanceTo2D(trainBelowPlayer.GetOffsetPosition(Vector3.RelativeBack)) < Player.Character.Position.DistanceTo2D(trainBelowPlayer.GetOffsetPosition(Vector3.RelativeFront)) Then
                                 backDirection.Y *= -1
                             End If
 

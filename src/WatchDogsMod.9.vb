@@ -283,6 +283,8 @@ Partial Public Class WatchDogsMod
 
             End If
 
+            targetItem = Nothing
+
         End If
     End Sub
 

@@ -81,13 +81,8 @@ Partial Public Class WatchDogsMod
         xhkPreGun = CShort(ini.SettingsGetInt32("xhkPreGun", g, 10, True))
         xhkNextGun = CShort(ini.SettingsGetInt32("xhkNextGun", g, 11, True))
         xhkUseRCCarCam = CShort(ini.SettingsGetInt32("xhkUseRCCarCam", g, 19, True))
-        If myControl.usingController Then
-            hkHackItemString = myControl.getButtonName(xhkHackItem)
-            hkSwitchHackOptionsString = myControl.getButtonName(xhkSwitchHackOptions)
-        Else
-            hkHackItemString = hkHackItem.ToString
-            hkSwitchHackOptionsString = hkSwitchHackOptions.ToString
-        End If
+        hkHackItemString = hkHackItem.ToString
+        hkSwitchHackOptionsString = hkSwitchHackOptions.ToString
 
         'textures
         Try

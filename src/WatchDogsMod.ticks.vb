@@ -23,6 +23,13 @@ Partial Public Class WatchDogsMod
             bDrawWanted = False
         End If
 
+        ' Once a pad button has been seen, the target is labelled with the pad's buttons.
+        If myControl.usingController Then
+            hkHackItemString = myControl.getButtonName(xhkHackItem)
+            hkSwitchHackOptionsString = myControl.getButtonName(xhkSwitchHackOptions)
+        End If
+        If bAvoidPlayerSpeech Then [Function].Call("STOP_CURRENT_PLAYING_AMBIENT_SPEECH", Player.Character)
+
         If bRadarFX Then
             Dim rp As Vector2 = myNative.radarPos
             Dim rs As Vector2 = myNative.radarSize

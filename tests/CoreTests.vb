@@ -87,6 +87,8 @@ Public Class CoreTests
     <Fact> Public Sub PadSwitchTurnsPhoneBoothExplosionIntoShock()
         Start("player 0 0 0 0", "object cj_ny_phone_1 0 6 0 180")
         Exec("run 1000", "hold pad:9 100", "hold pad:14 1000")
+        Assert.Contains("text: X", Host.Output) ' the target is labelled with the pad's buttons
+        Assert.Contains("text: +DPad Down", Host.Output)
         Assert.NotEmpty(Calls("SET_OBJECT_LIGHTS"))
         Assert.Empty(Printed("explosion at"))
         NoErrors()

@@ -51,10 +51,6 @@ Public Class HudTests
     End Function
 
     ' Puts a ped in a car as the game does when it gets in.
-    Private Shared Sub Warp(ped As Integer, car As Integer)
-        GTA.Native.Function.Call("WARP_CHAR_INTO_CAR", Ent(ped), Ent(car))
-    End Sub
-
     <Fact> Public Sub BlackoutFromWheelOnlyAtNightPutsLightsOutAndHidesPlayer()
         Start("player 0 0 0 0", "object bm_nylamp1 0 40 0", "vehicle sultan 5 5 0 0")
         Exec("run 200")
@@ -162,25 +158,27 @@ Public Class HudTests
         NoErrors()
     End Sub
 
-    <Fact> Public Sub PoliceOptionsAccuracyDrivingNoCopsOnFootWantedControl()
-        Start("player 0 0 0 0", "ped m_y_cop 3 10 0 0 cop", "vehicle police 0 -60 0 0", "vehicle sultan 0 0 0 0")
+    <Fact> Public Sub PoliceOptionsAccuracyDrivingNoCopsOnFootWantedControlAndPlayerSpeech()
+        Start("player 0 0 0 0", "ped m_y_cop 3 10 0 0 cop", "vehicle police 0 -60 0 0 cop", "vehicle sultan 0 0 0 0")
         Exec("run 1200")
         Assert.Matches("^SET_CHAR_ACCURACY ped 1 (8|9)\d$", Calls("SET_CHAR_ACCURACY").First())
+        Assert.NotEmpty(Calls("STOP_CURRENT_PLAYING_AMBIENT_SPEECH ped 0"))
         ' The mod takes away a wanted level it did not give.
-        Host.WantedLevel = 2
+        Exec("wanted 2")
         Assert.True(RunUntil(Function() Host.WantedLevel = 0, 2500))
-        MenuPick(12)
+        MenuPick(11)
+        Assert.Equal("0", Setting("bAvoidPlayerSpeech"))
+        MenuPick(1)
         Assert.NotEmpty(Calls("SET_CREATE_RANDOM_COPS False"))
         Assert.Equal("1", Setting("bAvoidCopSpawnOnFoot"))
         MenuPick(1)
         Assert.Equal("0", Setting("bControlWantedLevel"))
-        Host.WantedLevel = 2
         ' A cop driving while the player drives away gets pushed toward the player.
-        Warp(1, 2) : Warp(0, 3)
-        DirectCast(Ent(3), Vehicle).Speed = 10
-        Exec("run 2500")
+        Host.NativeLog.Clear()
+        Exec("drive 4 10", "wanted 2", "run 2500")
         Assert.Equal(2, Host.WantedLevel)
         Assert.True(Ent(2).Velocity.Length() > 2)
+        Assert.Empty(Calls("STOP_CURRENT_PLAYING_AMBIENT_SPEECH"))
         NoErrors()
     End Sub
 

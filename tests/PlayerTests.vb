@@ -114,9 +114,10 @@ Public Class PlayerTests
     End Sub
 
     <Fact> Public Sub StandingOnATrainAttachesAndMovingForwardLetsGo()
-        Start("player 0 2 3.2 0", "vehicle subway_hi 0 0 0 0")
+        Start("player 0 10.3 3.2 0", "vehicle subway_hi 0 10 0 0")
         Exec("run 800")
         Assert.Same(Ent(1), Ent(0).AttachedTo)
+        Assert.NotEmpty(Calls("ATTACH_PED_TO_CAR ped 0 vehicle 1 False 0 0.3 3.5")) ' ahead of the centre
         Assert.True(DirectCast(Ent(0), Ped).PreventRagdoll)
         Exec("hold MoveForward 500")
         Assert.Null(Ent(0).AttachedTo)
@@ -135,10 +136,10 @@ Public Class PlayerTests
     End Sub
 
     <Fact> Public Sub OnAFastTrainCrouchingCrawlsAndMovingForwardKeepsTheTrainsSpeed()
-        Start("player 0 2 3.2 0", "vehicle subway_hi 0 0 0 0")
+        Start("player 0 -0.3 3.2 0", "vehicle subway_hi 0 0 0 0")
         Ent(1).Velocity = New Vector3(0, 20, 0)
         Exec("run 800", "hold Crouch 800")
-        Assert.NotEmpty(Calls("ATTACH_PED_TO_CAR ped 0 vehicle 1 False 0 2 3.7"))
+        Assert.NotEmpty(Calls("ATTACH_PED_TO_CAR ped 0 vehicle 1 False 0 -0.3 3.7")) ' behind the centre
         Assert.True(Plays(0, New AnimationSet("move_crawl"), "crawl_idle"))
         Exec("hold MoveForward 500")
         Assert.Null(Ent(0).AttachedTo)

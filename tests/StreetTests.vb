@@ -126,9 +126,9 @@ Public Class StreetTests
         Assert.Equal(200, Ent(6).Health)
         Assert.Empty(Printed("explosion"))
         Exec("run 1200", "key Z", "key Z") ' electrocute, explode
-        Hack()
+        Exec("hold E 1500") ' once, though the key stays down
         Assert.True(Ent(6).Health <= 175, Ent(6).Health.ToString())
-        Assert.NotEmpty(Printed("explosion at -4 10 1"))
+        Assert.Single(Printed("explosion at -4 10 1"))
         Assert.Equal(shocked, Ent(5).Health)
         NoErrors()
     End Sub

@@ -196,8 +196,18 @@ Namespace GTA
                     If flags.Contains("armed") Then p.Weapons(Weapon.Handgun_Glock).Ammo = 100 : p.Weapons(Weapon.Handgun_Glock).Select()
                 Case "vehicle"
                     Dim v As New Vehicle(New Model(w(1)), Pos(w, 2), Heading(w, 5))
-                    If flags.Contains("driver") Then v.PutPed(New Ped(New Model("m_y_driver"), v.Position, v.Heading), VehicleSeat.Driver)
+                    If flags.Contains("driver") OrElse flags.Contains("cop") Then
+                        Dim d As New Ped(New Model(If(flags.Contains("cop"), "m_y_cop", "m_y_driver")), v.Position, v.Heading)
+                        If flags.Contains("cop") Then d.PedType = PedType.Cop
+                        v.PutPed(d, VehicleSeat.Driver)
+                    End If
                     v.EngineRunning = flags.Contains("engine")
+                Case "drive"
+                    Dim v = DirectCast(Entities(CInt(w(1))), Vehicle)
+                    v.PutPed(LocalPlayer.Character, VehicleSeat.Driver)
+                    If w.Length > 2 Then v.Speed = Num(w(2))
+                Case "wanted"
+                    WantedLevel = CInt(w(1)) : PendingWantedLevel = WantedLevel
                 Case "object"
                     Dim o As New [Object](New Model(w(1)), Pos(w, 2), Heading(w, 5))
                 Case "time"
