@@ -8,8 +8,9 @@ Imports Xunit
 Public Class HudTests
     Private Shared ReadOnly Gray As Color = Color.DimGray
 
-    ' One frame with the mouse wheel turned a notch.
+    ' One frame with the mouse wheel turned a notch: the scripts' Interval passes first, so the mod ticks in it.
     Private Shared Sub Notch()
+        Threading.Thread.Sleep(Host.Scripts.Max(Function(s) s.Interval))
         Host.Answers("GET_MOUSE_WHEEL") = 1.0
         Host.RunFrame()
         Host.Answers.Remove("GET_MOUSE_WHEEL")
