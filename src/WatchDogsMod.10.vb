@@ -361,6 +361,7 @@ Partial Public Class WatchDogsMod
 
                 Dim IncompleteBarrierList As New List(Of [Object])
                 IncompleteBarrierList.AddRange(targetItem.barrierList)
+                targetItem.barrierList.Clear()
                 Dim sidewalk As Vector3 = World.GetNextPositionOnStreet(targetItem.affectPos)
                 Dim latDir As Vector3 = Vector3.Normalize(sidewalk - targetItem.obj.Position)
                 Dim maxStep As Double = sidewalk.DistanceTo2D(targetItem.obj.Position)
@@ -417,7 +418,7 @@ Partial Public Class WatchDogsMod
 
                         targetItem.barrierList.Add(newBarrier)
                         barrierMovingUpList.Add(New TMovingBarrier(newBarrier))
-                        idleBarriers.Add(newBarrier)
+                        If Not idleBarriers.Contains(newBarrier) Then idleBarriers.Add(newBarrier)
 
                     End If
 

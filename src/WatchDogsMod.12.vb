@@ -333,7 +333,7 @@ Partial Public Class WatchDogsMod
 
                                 g.DrawText(hkHackItemString, iconPos.X - 5 * myNative.getHeightCoef(), iconPos.Y - 8 * myNative.getHeightCoef(), itemFont.Color, itemFont)
                                 If itensList(i).multipleOptions Then
-                                    g.DrawText("+" + hkSwitchHackOptionsString, iconPos.X + 5 + myNative.getWidthCoef(), iconPos.Y + 8 * myNative.getHeightCoef(), Color.White, itemSubFont)
+                                    g.DrawText("+" + hkSwitchHackOptionsString, iconPos.X + 5 * myNative.getWidthCoef(), iconPos.Y + 8 * myNative.getHeightCoef(), Color.White, itemSubFont)
                                 End If
                                 If hackingLoad > 0 Then
                                     ' Hack progress is drawn as a diamond of four white strokes:

@@ -334,7 +334,7 @@ Partial Public Class WatchDogsMod
                         Else
                             p.Task.ClearAll()
                         End If
-                        p.Task.RunTo(pickupMoneyObj.Position + Vector3.WorldUp.ToGround)
+                        p.Task.RunTo((pickupMoneyObj.Position + Vector3.WorldUp).ToGround)
                     End If
                 Else
                     ' Pickup starts within 1 horizontal unit while not ragdolled. bPickingUp makes

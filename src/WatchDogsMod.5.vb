@@ -109,6 +109,9 @@ Partial Public Class WatchDogsMod
                 ElseIf mMenu.actualItem.name = "hackEnabled" Then
                     hackEnabled = Not hackEnabled
                     mMenu.actualItem.descriptionAdd = hackEnabled
+                    For Each v As TItem In itensList
+                        If Exists(v.aBlip) Then v.aBlip.Delete()
+                    Next
                     itensList.Clear()
                 ElseIf mMenu.actualItem.name = "bRadarFX" Then
                     bRadarFX = Not bRadarFX

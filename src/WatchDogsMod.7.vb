@@ -342,10 +342,9 @@ Partial Public Class WatchDogsMod
                         End If
 
 
-                    Catch
+                    Finally
+                        Player.Character.Animation.Play(animSetMain, "", 8.0, CType(1, AnimationFlags))
                     End Try
-
-                    Player.Character.Animation.Play(animSetMain, "", 8.0, CType(1, AnimationFlags))
 
                 Catch
                     takeDownPed = Nothing
