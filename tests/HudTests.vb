@@ -51,7 +51,6 @@ Public Class HudTests
         Return cond()
     End Function
 
-    ' Puts a ped in a car as the game does when it gets in.
     <Fact> Public Sub BlackoutFromWheelOnlyAtNightPutsLightsOutAndHidesPlayer()
         Start("player 0 0 0 0", "object bm_nylamp1 0 40 0", "vehicle sultan 5 5 0 0")
         Exec("run 200")
