@@ -1,9 +1,0 @@
-Imports GTA
-Imports System.Windows.Forms
-
-Partial Public Class WatchDogsMod
-
-    Partial Private Class TPostHackFX
-    End Class
-
-End Class
