@@ -150,12 +150,12 @@ Partial Public Class WatchDogsMod
                         ' raise the pre-wanted level by 0.3. The ped type 2 case also scares two
                         ' witnesses instead of one.
                         Dim bIsAgressiveTakeDown As Boolean = False
-                        Dim iNumWitnessAnimals As Short = 1
+                        Dim iNumPedsToScare As Short = 1
 
                         If takeDownPed.PedType = CType(2, PedType) Then
 
                             bIsAgressiveTakeDown = True
-                            iNumWitnessAnimals = 2
+                            iNumPedsToScare = 2
 
                         ElseIf Not Native.Function.Call(Of Boolean)("ARE_ENEMY_PEDS_IN_AREA", Player.Character, takeDownPed.Position.X, takeDownPed.Position.Y, takeDownPed.Position.Z, 2) Then
 
@@ -334,7 +334,7 @@ Partial Public Class WatchDogsMod
                         takeDownPed = Nothing
 
                         If bIsAgressiveTakeDown Then
-                            myNative.scarePeds(Player.Character.Position, 10, iNumWitnessAnimals, Nothing)
+                            myNative.scarePeds(Player.Character.Position, 10, iNumPedsToScare, Nothing)
                             timeSinceLastKill = Now
                             increasePreWantedeLevel(0.3)
 

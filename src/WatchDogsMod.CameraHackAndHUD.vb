@@ -252,10 +252,10 @@ Partial Public Class WatchDogsMod
 
     Private Sub damageIndicatorGE(ByVal g As GTA.Graphics)
         If damageIndicatorCount > 0 Then
-            Dim one As Short = damageIndicatorCount
+            Dim copies As Short = damageIndicatorCount
             ' Stacking copies makes the marker more opaque with each hit, capped at 10 copies.
-            If one > 10 Then one = 10
-            For index As Short = 1 To one
+            If copies > 10 Then copies = 10
+            For index As Short = 1 To copies
                 g.DrawSprite(texDamageIndicator, damageIndicatorPos.X, damageIndicatorPos.Y, 300 * myNative.getHeightCoef, 150 * myNative.getHeightCoef, damageIndicatorRot)
             Next
         End If
@@ -354,8 +354,8 @@ Partial Public Class WatchDogsMod
     Private Sub playerHealthGE(ByVal g As GTA.Graphics)
         ' Health 100 fills the full radar width and 50 fills half of it. Values above 100 are held
         ' at a full bar.
-        Dim first As Double = playerHealth * 0.01
-        If first > 1.0 Then first = 1.0
+        Dim healthFraction As Double = playerHealth * 0.01
+        If healthFraction > 1.0 Then healthFraction = 1.0
 
         Dim pos As Vector2
         pos.X = myNative.radarPos.X - myNative.radarSize.X * 0.5
@@ -364,7 +364,7 @@ Partial Public Class WatchDogsMod
         ' Five lines of width 1, 3, 5, 7 and 9 at alpha 100 overlap, so the middle of the bar is
         ' the most opaque.
         For index As Short = 1 To 10 Step 2
-            g.DrawLine(pos.X, pos.Y, pos.X + myNative.radarSize.X * first, pos.Y, index, Color.FromArgb(100, 150, 25, 25))
+            g.DrawLine(pos.X, pos.Y, pos.X + myNative.radarSize.X * healthFraction, pos.Y, index, Color.FromArgb(100, 150, 25, 25))
         Next
 
     End Sub

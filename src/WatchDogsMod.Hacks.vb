@@ -278,7 +278,7 @@ Partial Public Class WatchDogsMod
                     Catch
                     End Try
 
-                    Dim electrocutedPeds As New TElectrocutedPeds(tmpPed)
+                    Dim electrocutedPed As New TElectrocutedPeds(tmpPed)
                 Next
 
             End If
@@ -349,7 +349,7 @@ Partial Public Class WatchDogsMod
         Me.sodasToRelease = TRandom.Next(3, 9)
     End Sub
 
-    Private Sub [deactivateRCCar]()
+    Private Sub deactivateRCCar()
         ' This is guarded by the signal flag, so the teardown runs once per RC activation even if
         ' called repeatedly.
         If bDrawRCSignal Then

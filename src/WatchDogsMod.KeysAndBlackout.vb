@@ -11,21 +11,21 @@ Partial Public Class WatchDogsMod
 
 
     Private Sub addItemToList(item As TItem)
-        Dim bAdd As Boolean = False
-        For Each obj In itensList
-            Dim c As Boolean
-            c = obj.id = item.id
+        Dim bFound As Boolean = False
+        For Each existing In itensList
+            Dim isDuplicate As Boolean
+            isDuplicate = existing.id = item.id
             ' An item is a duplicate when the id matches, or it is the same object with the same
-            ' traffic-light and barrier flags, or it is the same vehicle. bAdd marks a match
+            ' traffic-light and barrier flags, or it is the same vehicle. bFound marks a match
             ' found, and only unmatched items are added.
-            c = (If(c, c, (Exists(item.obj) AndAlso obj.obj = item.obj AndAlso obj.bTrafficL = item.bTrafficL AndAlso obj.bBarrier = item.bBarrier)))
-            c = (If(c, c, (Exists(item.veh) AndAlso obj.veh = item.veh)))
-            If c Then
-                bAdd = True
+            isDuplicate = (If(isDuplicate, isDuplicate, (Exists(item.obj) AndAlso existing.obj = item.obj AndAlso existing.bTrafficL = item.bTrafficL AndAlso existing.bBarrier = item.bBarrier)))
+            isDuplicate = (If(isDuplicate, isDuplicate, (Exists(item.veh) AndAlso existing.veh = item.veh)))
+            If isDuplicate Then
+                bFound = True
                 Exit For
             End If
         Next
-        If Not bAdd Then
+        If Not bFound Then
             itensList.Add(item)
         End If
     End Sub

@@ -197,7 +197,7 @@ Partial Public Class WatchDogsMod
                 If (Now - timer).TotalMilliseconds > 10000 Then Throw New Exception("done")
                 If (Now - timeWait).TotalMilliseconds > 1000 Then
                     timeWait = Now
-                    Dim peds As Ped
+                    Dim driver As Ped
                     ' First pass centres on the street point nearest a spot above and 6 units left
                     ' of the item. The second pass centres near affectPos. A car found by both
                     ' passes gets one TCrazyDrivers, since that class rejects a repeated car.
@@ -209,12 +209,12 @@ Partial Public Class WatchDogsMod
                                 Dim heading As Double = Helper.DirectionToHeading(Vector3.Normalize(item.affectPos - veh.Position))
                                 ' Only cars heading within 60 degrees of the target are recruited.
                                 If Math.Abs(SomeNativeCalls.headingDiff(heading, veh.Heading)) <= 60 Then
-                                    peds = veh.GetPedOnSeat(VehicleSeat.Driver)
+                                    driver = veh.GetPedOnSeat(VehicleSeat.Driver)
                                     ' A driver with PedType 2 is left alone. A car with no driver
                                     ' still gets a TCrazyDrivers, which then only pushes it.
-                                    If peds IsNot Nothing AndAlso peds.PedType = CType(2, PedType) Then
+                                    If driver IsNot Nothing AndAlso driver.PedType = CType(2, PedType) Then
                                     Else
-                                        Dim i As New TCrazyDrivers(peds, veh, item.affectPos)
+                                        Dim i As New TCrazyDrivers(driver, veh, item.affectPos)
                                     End If
                                 End If
                             End If
@@ -226,10 +226,10 @@ Partial Public Class WatchDogsMod
                             If veh IsNot Nothing AndAlso veh <> Game.LocalPlayer.Character.CurrentVehicle AndAlso veh.Position.DistanceTo(item.affectPos) > 3 Then
                                 Dim heading As Double = Helper.DirectionToHeading(Vector3.Normalize(item.affectPos - veh.Position))
                                 If Math.Abs(SomeNativeCalls.headingDiff(heading, veh.Heading)) <= 60 Then
-                                    peds = veh.GetPedOnSeat(VehicleSeat.Driver)
-                                    If peds IsNot Nothing AndAlso peds.PedType = CType(2, PedType) Then
+                                    driver = veh.GetPedOnSeat(VehicleSeat.Driver)
+                                    If driver IsNot Nothing AndAlso driver.PedType = CType(2, PedType) Then
                                     Else
-                                        Dim i As New TCrazyDrivers(peds, veh, item.affectPos)
+                                        Dim i As New TCrazyDrivers(driver, veh, item.affectPos)
                                     End If
                                 End If
                             End If

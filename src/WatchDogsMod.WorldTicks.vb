@@ -223,11 +223,11 @@ Partial Public Class WatchDogsMod
             posCam.Z = 0
 
             ' Z is zeroed on both points, so this is a direction in screen space only.
-            Dim forceDir As Vector3 = Vector3.Normalize(posPed - posCam)
+            Dim screenDir As Vector3 = Vector3.Normalize(posPed - posCam)
             Dim radius As Double = 175
             Dim drawPos As Vector2
-            drawPos.X = forceDir.X * radius * myNative.getHeightCoef
-            drawPos.Y = forceDir.Y * radius * myNative.getHeightCoef
+            drawPos.X = screenDir.X * radius * myNative.getHeightCoef
+            drawPos.Y = screenDir.Y * radius * myNative.getHeightCoef
 
             Dim aux As Vector3 = Game.CurrentCamera.Direction
             aux.Z = 0
@@ -237,10 +237,10 @@ Partial Public Class WatchDogsMod
             ' the heading is used without the 180 degree turn.
             If lastPedAttackedPlayer.Position.DistanceTo2D(Game.CurrentCamera.Position) < lastPedAttackedPlayer.Position.DistanceTo2D(Game.CurrentCamera.Position + aux) Then
                 damageIndicatorPos = screenCenter - (drawPos * 2)
-                damageIndicatorRot = Helper.DegreeToRadian(Helper.DirectionToHeading(forceDir))
+                damageIndicatorRot = Helper.DegreeToRadian(Helper.DirectionToHeading(screenDir))
             Else
                 damageIndicatorPos = screenCenter + drawPos
-                damageIndicatorRot = Helper.DegreeToRadian(Helper.DirectionToHeading(forceDir) + 180)
+                damageIndicatorRot = Helper.DegreeToRadian(Helper.DirectionToHeading(screenDir) + 180)
             End If
         End If
     End Sub
@@ -438,7 +438,7 @@ Partial Public Class WatchDogsMod
                         Dim d As Ped = p.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver)
 
                         If Exists(d) AndAlso d = p Then
-                            Dim car As New TCopDriver(p)
+                            Dim copDriver As New TCopDriver(p)
                             ' The wanted level is reset and reapplied only for cop drivers within
                             ' 100 on the flat.
                             If d.Position.DistanceTo2D(Player.Character.Position) < 100 Then
