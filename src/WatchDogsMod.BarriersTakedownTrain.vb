@@ -97,9 +97,7 @@ Partial Public Class WatchDogsMod
 
                 If Exists(p) AndAlso (p <> Player.Character) AndAlso p.Health >= 0 AndAlso Not p.isRagdoll AndAlso Not p.isSittingInVehicle() Then
 
-                    Dim pPos As Vector3 = p.Position
-
-                    If pPos.DistanceTo(Player.Character.Position) < 2 Then
+                    If p.Position.DistanceTo(Player.Character.Position) < 2 Then
 
                         takeDownPed = p
 

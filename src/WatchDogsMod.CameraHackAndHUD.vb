@@ -402,9 +402,9 @@ Partial Public Class WatchDogsMod
 
             If actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoType = WatchDogsMod.ammoType.bullets Then
                 g.DrawText(
-                    CInt(actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoClip) & " | " & CInt(actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoTotal - actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoClip), weaponHUDGunPos.X + weaponHUDGunSize.X * 0.55, weaponHUDGunPos.Y - weaponHUDGunSize.Y * 0.15, weaponHUDFont)
+                    actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoClip & " | " & (actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoTotal - actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoClip), weaponHUDGunPos.X + weaponHUDGunSize.X * 0.55, weaponHUDGunPos.Y - weaponHUDGunSize.Y * 0.15, weaponHUDFont)
             ElseIf actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoType = WatchDogsMod.ammoType.units Then
-                g.DrawText(CStr(CInt(actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoTotal)), weaponHUDGunPos.X + weaponHUDGunSize.X * 0.55, weaponHUDGunPos.Y - weaponHUDGunSize.Y * 0.15, weaponHUDFont)
+                g.DrawText(CStr(actualWeaponSlot.weapons(actualWeaponSlot.weaponIndex).ammoTotal), weaponHUDGunPos.X + weaponHUDGunSize.X * 0.55, weaponHUDGunPos.Y - weaponHUDGunSize.Y * 0.15, weaponHUDFont)
             End If
 
         End If

@@ -75,8 +75,7 @@ Partial Public Class WatchDogsMod
 
     Private Sub searchAreaTick()
         If scanInProgress Then
-            Dim actualPos As Vector3 = Player.Character.Position
-            Dim groundZ As Double = actualPos.Z
+            Dim groundZ As Double = Player.Character.Position.Z
             ' X and Y stay at the search center; only the height follows the player.
             If Exists(searchAreaBlip) Then Native.Function.Call("SET_BLIP_COORDINATES", searchAreaBlip, searchAreaBlip.Position.X, searchAreaBlip.Position.Y, groundZ)
             If Exists(searchAreaScanBlip) Then Native.Function.Call("SET_BLIP_COORDINATES", searchAreaScanBlip, searchAreaScanBlip.Position.X, searchAreaScanBlip.Position.Y, groundZ)
@@ -337,7 +336,6 @@ Partial Public Class WatchDogsMod
                 bDrawWanted = False
                 wantedLevelDesired = 0
                 bClearWantedLevel = False
-                bDrawWanted = False
                 preWantedLevel = 0
                 damageIndicatorCount = 0
                 bloodFX.Clear()

@@ -35,7 +35,7 @@ Partial Public Class WatchDogsMod
             End If
 
         ElseIf bHackOut Then
-            If Not myNative.isPlayingAnim(Nothing, animSetMain.Name, "hack", 0.67D) Then
+            If Not myNative.isPlayingAnim(Nothing, animSetMain.Name, "hack", 0.67) Then
                 removeHackPhone()
                 bHackOut = False
 
@@ -265,8 +265,7 @@ Partial Public Class WatchDogsMod
             ElseIf targetItem.bATMElectrocute Then
                 SomeNativeCalls.triggerPTFX("dest_lightbulb_on", targetItem.obj.GetOffsetPosition(Vector3.RelativeFront * 0.5F), Vector3.Zero, TRandom.Next(2, 5))
                 SomeNativeCalls.playSoundFromObject("dest_lightbulb_on_mt", targetItem.obj, -1)
-                Dim arrayTmpPeds As Ped() = World.GetPeds(targetItem.obj.Position.ToGround(), 2.5F)
-                For Each tmpPed As Ped In arrayTmpPeds
+                For Each tmpPed As Ped In World.GetPeds(targetItem.obj.Position.ToGround(), 2.5F)
                     Try
                         If Exists(tmpPed) AndAlso tmpPed.Health >= 0 Then
                             ' Electrocution reaches only 2.5 m but deals 50 to 70 damage.

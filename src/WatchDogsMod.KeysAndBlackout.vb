@@ -18,8 +18,8 @@ Partial Public Class WatchDogsMod
             ' An item is a duplicate when the id matches, or it is the same object with the same
             ' traffic-light and barrier flags, or it is the same vehicle. bFound marks a match
             ' found, and only unmatched items are added.
-            isDuplicate = (If(isDuplicate, isDuplicate, (Exists(item.obj) AndAlso existing.obj = item.obj AndAlso existing.bTrafficL = item.bTrafficL AndAlso existing.bBarrier = item.bBarrier)))
-            isDuplicate = (If(isDuplicate, isDuplicate, (Exists(item.veh) AndAlso existing.veh = item.veh)))
+            isDuplicate = isDuplicate OrElse (Exists(item.obj) AndAlso existing.obj = item.obj AndAlso existing.bTrafficL = item.bTrafficL AndAlso existing.bBarrier = item.bBarrier)
+            isDuplicate = isDuplicate OrElse (Exists(item.veh) AndAlso existing.veh = item.veh)
             If isDuplicate Then
                 bFound = True
                 Exit For
@@ -51,7 +51,7 @@ Partial Public Class WatchDogsMod
             End If
         End While
         ' Checks again because the loop may have ended on timeout.
-        If CBool(Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "computermain")) Then
+        If Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "computermain") Then
             mMenu.Hide()
             Native.Function.Call("START_NEW_SCRIPT", "computermain", 512)
             ' The load request is released once the script is started.

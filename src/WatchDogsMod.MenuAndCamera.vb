@@ -126,7 +126,7 @@ Partial Public Class WatchDogsMod
                         myNative.mainSettings.WriteINI("bPlayerCamActive", "general", "1")
                     Else
                         myNative.mainSettings.WriteINI("bPlayerCamActive", "general", "0")
-                        Native.Function.Call("SET_ANIM_GROUP_FOR_CHAR", {Player.Character, "move_player"})
+                        Native.Function.Call("SET_ANIM_GROUP_FOR_CHAR", Player.Character, "move_player")
                     End If
                     mMenu.actualItem.descriptionAdd = bPlayerCamActive
                     deactivateCam()
@@ -144,7 +144,7 @@ Partial Public Class WatchDogsMod
                         If Exists(v.aBlip) Then v.aBlip.Delete()
                     Next
 
-                    Native.Function.Call("SET_ANIM_GROUP_FOR_CHAR", {Player.Character, "move_player"})
+                    Native.Function.Call("SET_ANIM_GROUP_FOR_CHAR", Player.Character, "move_player")
 
                     itensList.Clear()
 

@@ -267,9 +267,7 @@ Partial Public Class WatchDogsMod
                         ' from dest.
                         Pickup.CreateMoneyPickup(dest.Around(0.2 + 2 * TRandom.NextDouble), TRandom.Next(50, 201))
                     Next
-                    Dim objList As [Object]()
-                    objList = World.GetAllObjects("cj_cash_pile_1")
-                    For Each o As [Object] In objList
+                    For Each o As [Object] In World.GetAllObjects("cj_cash_pile_1")
                         Try
                             If o IsNot Nothing AndAlso o.Position.DistanceTo2D(dest) < 10 Then
                                 ' Piles within 10 units are added again on every burst with no

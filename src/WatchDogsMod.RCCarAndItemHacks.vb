@@ -349,8 +349,7 @@ Partial Public Class WatchDogsMod
     Private Sub barrierHack()
 
         If Exists(targetItem) Then
-            Dim center As Vector3 = targetItem.obj.GetOffsetPosition(Vector3.RelativeLeft * 7.0F)
-            Dim bPos As Vector3 = center.ToGround
+            Dim bPos As Vector3 = targetItem.obj.GetOffsetPosition(Vector3.RelativeLeft * 7.0F).ToGround
             Dim rot As Vector3 = targetItem.obj.Rotation
 
             targetItem.timeWaitHackAgain = Now

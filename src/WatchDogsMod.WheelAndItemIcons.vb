@@ -135,20 +135,18 @@ Partial Public Class WatchDogsMod
             For Each aSlot In slotsList
                 Dim slotPos As Vector2 = weaponWheelCenter + weaponWheelTempOffset + aSlot.offset + weaponWheelSlotsOffset
                 If aSlot.bTextureOk Then
-                    If aSlot.bTextureOk Then
-                        Dim posCoef As Vector3
-                        Dim posSlotCoef As Vector3
-                        posCoef.X = weaponWheelCenter.X
-                        posCoef.Y = weaponWheelCenter.Y
-                        posSlotCoef.X = slotPos.X
-                        posSlotCoef.Y = slotPos.Y
-                        ' Shadow: a darker copy pushed 15 scaled units from the slot toward the
-                        ' wheel centre. It is drawn before the slot so it sits underneath.
-                        Dim direction As Vector3 = GTA.Vector3.Normalize(posCoef - posSlotCoef)
-                        posCoef.X = slotPos.X + (direction.X * 15 * myNative.getWidthCoef())
-                        posCoef.Y = slotPos.Y + (direction.Y * 15 * myNative.getHeightCoef())
-                        g.DrawSprite(aSlot.texBackground, posCoef.X, posCoef.Y, 185 * wheelInFX * myNative.getWidthCoef(), 185 * myNative.getHeightCoef(), 0, Drawing.Color.FromArgb(255, 30, 30, 30))
-                    End If
+                    Dim posCoef As Vector3
+                    Dim posSlotCoef As Vector3
+                    posCoef.X = weaponWheelCenter.X
+                    posCoef.Y = weaponWheelCenter.Y
+                    posSlotCoef.X = slotPos.X
+                    posSlotCoef.Y = slotPos.Y
+                    ' Shadow: a darker copy pushed 15 scaled units from the slot toward the
+                    ' wheel centre. It is drawn before the slot so it sits underneath.
+                    Dim direction As Vector3 = GTA.Vector3.Normalize(posCoef - posSlotCoef)
+                    posCoef.X = slotPos.X + (direction.X * 15 * myNative.getWidthCoef())
+                    posCoef.Y = slotPos.Y + (direction.Y * 15 * myNative.getHeightCoef())
+                    g.DrawSprite(aSlot.texBackground, posCoef.X, posCoef.Y, 185 * wheelInFX * myNative.getWidthCoef(), 185 * myNative.getHeightCoef(), 0, Drawing.Color.FromArgb(255, 30, 30, 30))
                     g.DrawSprite(aSlot.texBackground, slotPos.X, slotPos.Y, 190 * wheelInFX * myNative.getHeightCoef(), 190 * myNative.getHeightCoef(), 0, Drawing.Color.FromArgb(255, 100, 100, 100))
 
                     g.DrawSprite(aSlot.texBorder, slotPos.X, slotPos.Y, 190 * wheelInFX * myNative.getHeightCoef(), 190 * myNative.getHeightCoef(), 0, Drawing.Color.FromArgb(255, 255, 255, 255))

@@ -425,9 +425,7 @@ Partial Public Class WatchDogsMod
             End If
             bStartIdleIdleAnim = True
         Else
-            Dim widleTimer As Double = Now.Subtract(timerIdle).TotalMilliseconds
-
-            If widleTimer > 4 * 1000 Then
+            If Now.Subtract(timerIdle).TotalMilliseconds > 4 * 1000 Then
                 If bPlayIdleAnim AndAlso Not isPlayingScarfAnim AndAlso Not Player.Character.Animation.isPlaying(animSetMain, "idle_idle") Then
                     ' The intro is started only once per idle period; idle_idle loops after the
                     ' intro.

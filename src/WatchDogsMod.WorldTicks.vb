@@ -40,8 +40,7 @@ Partial Public Class WatchDogsMod
             If moneyFromATMList.Count > 0 Then
 
                 ' Peds within 25 of the first cash pile each get a randomly chosen pile.
-                Dim people() As Ped = World.GetPeds(moneyFromATMList(0).Position, 25)
-                For Each b As Ped In people
+                For Each b As Ped In World.GetPeds(moneyFromATMList(0).Position, 25)
                     Try
                         If b IsNot Nothing AndAlso b <> Game.LocalPlayer.Character Then
                             Dim peds As New TCrazy4MoneyPeople(b, moneyFromATMList(TRandom.Next(0, moneyFromATMList.Count)))
